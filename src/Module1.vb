@@ -107,9 +107,9 @@ Module Module1
             Console.WriteLine("Record was not updated.")
         Else
             ' The record's JobTitle is a fixed 25-character field.
-            ' When written, longer input is truncated to 25 characters
-            ' and shorter input is padded with trailing spaces.
-            mudtEmpRecord.JobTitle = strInput
+            ' Longer input is cut to 25 characters here, so the message below shows
+            ' what is stored; shorter input is padded with trailing spaces when written.
+            mudtEmpRecord.JobTitle = Left(strInput, 25)
             ' Writing with the same record number overwrites that record in place.
             FilePut(intOutFileNum, mudtEmpRecord, intRecNbr)
             Console.WriteLine("Job title for {0} was updated to {1}.",
